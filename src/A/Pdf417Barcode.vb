@@ -86,8 +86,8 @@ Public Class Pdf417Barcode
     Public Sub Initialize()
         ' -1 means no macro segment, so Render adds no control block.
         currentSegment = -1
-        senderText = HB.P(53745)
-        addresseeText = HB.P(53745)
+        senderText = StringTable.GetString(53745)
+        addresseeText = StringTable.GetString(53745)
         fileSizeValue = 0
         segmentTotal = 0
         lastSegment = False
@@ -97,25 +97,25 @@ Public Class Pdf417Barcode
         isPdf417 = True
         isMicroPdf417 = False
 
-        textTable = Split(HB.P(1), HB.P(1097))
+        textTable = Split(StringTable.GetString(1), StringTable.GetString(1097))
         ' Number of character pairs, so textTable must hold at least 2 * 97 elements for
         ' FindTextEntry.
         textTableSize = 97
         ' Level n holds the 2^(n+1) coefficients that AddErrorCorrection reads.
-        ecc0 = Split(HB.P(1100), HB.P(1113))
-        ecc1 = Split(HB.P(1116), HB.P(1113))
-        ecc2 = Split(HB.P(1147), HB.P(1113))
-        ecc3 = Split(HB.P(1210), HB.P(1113))
-        ecc4 = Split(HB.P(1333), HB.P(1113))
-        ecc5 = Split(HB.P(1587), HB.P(1113))
-        ecc6 = Split(HB.P(2081), HB.P(1113))
-        ecc7 = Split(HB.P(3077), HB.P(1113))
-        ecc8 = Split(HB.P(5051) & HB.P(6539) & HB.P(8039), HB.P(1113))
+        ecc0 = Split(StringTable.GetString(1100), StringTable.GetString(1113))
+        ecc1 = Split(StringTable.GetString(1116), StringTable.GetString(1113))
+        ecc2 = Split(StringTable.GetString(1147), StringTable.GetString(1113))
+        ecc3 = Split(StringTable.GetString(1210), StringTable.GetString(1113))
+        ecc4 = Split(StringTable.GetString(1333), StringTable.GetString(1113))
+        ecc5 = Split(StringTable.GetString(1587), StringTable.GetString(1113))
+        ecc6 = Split(StringTable.GetString(2081), StringTable.GetString(1113))
+        ecc7 = Split(StringTable.GetString(3077), StringTable.GetString(1113))
+        ecc8 = Split(StringTable.GetString(5051) & StringTable.GetString(6539) & StringTable.GetString(8039), StringTable.GetString(1113))
         ' Cluster tables are indexed by codeword value and by row indicator values; row Mod 3
         ' selects the table.
-        cluster0Patterns = Split(HB.P(9033) & HB.P(10763) & HB.P(12493) & HB.P(14223) & HB.P(15953) & HB.P(17683) & HB.P(19413) & HB.P(21143) & HB.P(22873), HB.P(1113))
-        cluster1Patterns = Split(HB.P(23913) & HB.P(25643) & HB.P(27629) & HB.P(29615) & HB.P(31601) & HB.P(33587) & HB.P(35573) & HB.P(37559), HB.P(1113))
-        cluster2Patterns = Split(HB.P(38791) & HB.P(40777) & HB.P(42763) & HB.P(44749) & HB.P(46735) & HB.P(48721) & HB.P(50707) & HB.P(52693), HB.P(1113))
+        cluster0Patterns = Split(StringTable.GetString(9033) & StringTable.GetString(10763) & StringTable.GetString(12493) & StringTable.GetString(14223) & StringTable.GetString(15953) & StringTable.GetString(17683) & StringTable.GetString(19413) & StringTable.GetString(21143) & StringTable.GetString(22873), StringTable.GetString(1113))
+        cluster1Patterns = Split(StringTable.GetString(23913) & StringTable.GetString(25643) & StringTable.GetString(27629) & StringTable.GetString(29615) & StringTable.GetString(31601) & StringTable.GetString(33587) & StringTable.GetString(35573) & StringTable.GetString(37559), StringTable.GetString(1113))
+        cluster2Patterns = Split(StringTable.GetString(38791) & StringTable.GetString(40777) & StringTable.GetString(42763) & StringTable.GetString(44749) & StringTable.GetString(46735) & StringTable.GetString(48721) & StringTable.GetString(50707) & StringTable.GetString(52693), StringTable.GetString(1113))
         isPrepared = False
         isPdf417 = True
         moduleWidthPx = 1
@@ -132,7 +132,7 @@ Public Class Pdf417Barcode
         currentMode = CompactionType.ByteCompaction
         ' Randomize rnd generator
         Randomize()
-        inputText = HB.P(53669)
+        inputText = StringTable.GetString(53669)
         currentMode = CompactionType.NumericCompaction
     End Sub
 
@@ -174,7 +174,7 @@ Public Class Pdf417Barcode
     ''' SegmentCount. Text is used when non-empty, otherwise Data.
     ''' </summary>
     Public Sub CountSegments()
-        Dim index As Integer, length As Integer = 0, target As MP
+        Dim index As Integer, length As Integer = 0, target As GraphicsWrapper
         length = currentSegment
         length = 0
         If Len(inputText) = 0 Then
@@ -413,7 +413,7 @@ Public Class Pdf417Barcode
         ' the last 33, and each slice is read as a Double. A remainder times 10^11 plus an
         ' 11-digit slice stays below 10^14, inside the exact range of a Double.
         Dim part1 As Double = 0, part2 As Double = 0, part3 As Double = 0, part4 As Double = 0
-        digits = HB.P(53718) & digits
+        digits = StringTable.GetString(53718) & digits
         If Len(digits) > 33 Then
             part1 = Mid(digits, 1, Len(digits) - 33)
         End If
@@ -485,17 +485,17 @@ Public Class Pdf417Barcode
         Dim position As Integer = 0
         Dim count As Integer = 0
         Dim handled As Boolean = False
-        Dim subset As String = HB.P(53721)
-        Dim entry As String = HB.P(53721)
+        Dim subset As String = StringTable.GetString(53721)
+        Dim entry As String = StringTable.GetString(53721)
         Dim entryIndex As Integer = 0
         Dim value As Integer = 0
-        Dim lastLatch As String = HB.P(53721)
+        Dim lastLatch As String = StringTable.GetString(53721)
         While position < Len(content)
             entryIndex = FindTextEntry(textTable, textTableSize, Mid(content, position + 1, 1))
             position = position + 1
             If entryIndex >= 0 Then
-                If lastLatch = HB.P(53724) And subset = HB.P(53721) Then
-                    subset = HB.P(53724)
+                If lastLatch = StringTable.GetString(53724) And subset = StringTable.GetString(53721) Then
+                    subset = StringTable.GetString(53724)
                 End If
                 entry = textTable(entryIndex * 2 + 1)
                 value = Mid(entry, 2, Len(entry))
@@ -508,7 +508,7 @@ Public Class Pdf417Barcode
                 End If
                 ' 29 precedes a character from this subset for that one character only, and subset
                 ' is left unchanged.
-                If entry = HB.P(53727) And (handled = False) Then
+                If entry = StringTable.GetString(53727) And (handled = False) Then
                     values(count) = 29
                     count = count + 1
                     values(count) = value
@@ -516,39 +516,39 @@ Public Class Pdf417Barcode
                     handled = True
                 End If
                 ' 28 and 27 change the subset for all following characters.
-                If entry = HB.P(53730) And subset <> HB.P(53730) And (handled = False) Then
+                If entry = StringTable.GetString(53730) And subset <> StringTable.GetString(53730) And (handled = False) Then
                     values(count) = 28
                     count = count + 1
                     values(count) = value
                     count = count + 1
                     handled = True
-                    subset = HB.P(53730)
+                    subset = StringTable.GetString(53730)
                 End If
-                If entry = HB.P(53724) And subset <> HB.P(53724) And (handled = False) Then
+                If entry = StringTable.GetString(53724) And subset <> StringTable.GetString(53724) And (handled = False) Then
                     values(count) = 27
                     count = count + 1
                     values(count) = value
                     count = count + 1
                     handled = True
-                    subset = HB.P(53724)
-                    lastLatch = HB.P(53724)
+                    subset = StringTable.GetString(53724)
+                    lastLatch = StringTable.GetString(53724)
                 End If
-                ' Returning to subset HB.P(53721) emits 27 when coming from HB.P(53724) and 28
-                ' when coming from HB.P(53730).
-                If entry = HB.P(53721) And (subset <> HB.P(53721)) And (handled = False) Then
-                    If subset = HB.P(53724) Then
+                ' Returning to subset StringTable.GetString(53721) emits 27 when coming from StringTable.GetString(53724) and 28
+                ' when coming from StringTable.GetString(53730).
+                If entry = StringTable.GetString(53721) And (subset <> StringTable.GetString(53721)) And (handled = False) Then
+                    If subset = StringTable.GetString(53724) Then
                         values(count) = 27
                         count = count + 1
                     End If
-                    If subset = HB.P(53730) Then
+                    If subset = StringTable.GetString(53730) Then
                         values(count) = 28
                         count = count + 1
-                        lastLatch = HB.P(53721)
+                        lastLatch = StringTable.GetString(53721)
                     End If
                     values(count) = value
                     count = count + 1
                     handled = True
-                    subset = HB.P(53721)
+                    subset = StringTable.GetString(53721)
                 End If
             End If
         End While
@@ -572,7 +572,7 @@ Public Class Pdf417Barcode
     End Function
 
     ' Encodes the current segment and draws its rows on the target
-    Public Sub Render(target As MP, reset As Boolean)
+    Public Sub Render(target As GraphicsWrapper, reset As Boolean)
         ' Builds the macro control block when SegmentIndex is at least 0, encodes the current
         ' segment with the chosen compaction, then draws rowCount rows of Columns data codewords
         ' between row indicators. SegmentIndex -1, the Initialize default, produces a plain symbol
@@ -584,7 +584,7 @@ Public Class Pdf417Barcode
         ' Errors below do not reach the caller; a failing statement is skipped and execution
         ' continues with the next.
         On Error Resume Next
-        If reset And Not target Is Nothing Then target.P()
+        If reset And Not target Is Nothing Then target.Clear()
 
         statusText = ""
         xPos = originLeft
@@ -601,17 +601,17 @@ Public Class Pdf417Barcode
 
         If SegmentIndex > -1 Then
             Dim indexText As String = CStr(SegmentIndex)
-            ' Prefixes HB.P(53733) until the text is five characters long, so index 7 gets four
+            ' Prefixes StringTable.GetString(53733) until the text is five characters long, so index 7 gets four
             ' prefixes.
             For counter = Len(indexText) To 4
-                indexText = HB.P(53733) & indexText
+                indexText = StringTable.GetString(53733) & indexText
             Next
             segmentIndexCodewords = ToBase900(indexText)
         End If
         If SegmentCount > -1 Then
             Dim countText As String = CStr(SegmentCount)
             For counter = Len(countText) To 4
-                countText = HB.P(53733) & countText
+                countText = StringTable.GetString(53733) & countText
             Next
             segmentCountCodewords = ToBase900(countText)
         End If
@@ -778,35 +778,35 @@ Public Class Pdf417Barcode
             If cluster = 2 Then
                 rowPatterns = cluster2Patterns
             End If
-            ' Every pattern is drawn with the same HB.P(53736) bar string; the widths come from
+            ' Every pattern is drawn with the same StringTable.GetString(53736) bar string; the widths come from
             ' the pattern's run lengths.
-            DrawPattern(target, HB.P(53736), ToRunLengths(StartPattern), yPos, rowHeightPx)
+            DrawPattern(target, StringTable.GetString(53736), ToRunLengths(StartPattern), yPos, rowHeightPx)
             If cluster = 0 Then
                 ' Adding 0 turns the table's string element into a number for ToRunLengths.
-                DrawPattern(target, HB.P(53736), ToRunLengths(0 + rowPatterns(30 * rowGroup + rowIndicator)), yPos, rowHeightPx)
+                DrawPattern(target, StringTable.GetString(53736), ToRunLengths(0 + rowPatterns(30 * rowGroup + rowIndicator)), yPos, rowHeightPx)
             End If
             If cluster = 1 Then
-                DrawPattern(target, HB.P(53736), ToRunLengths(0 + rowPatterns(30 * rowGroup + levelIndicator)), yPos, rowHeightPx)
+                DrawPattern(target, StringTable.GetString(53736), ToRunLengths(0 + rowPatterns(30 * rowGroup + levelIndicator)), yPos, rowHeightPx)
             End If
             If cluster = 2 Then
-                DrawPattern(target, HB.P(53736), ToRunLengths(0 + rowPatterns(30 * rowGroup + lastColumn)), yPos, rowHeightPx)
+                DrawPattern(target, StringTable.GetString(53736), ToRunLengths(0 + rowPatterns(30 * rowGroup + lastColumn)), yPos, rowHeightPx)
             End If
             Dim column As Integer
             For column = 0 To Columns - 1
-                DrawPattern(target, HB.P(53736), ToRunLengths(0 + rowPatterns(encoded(codewordIndex))), yPos, rowHeightPx)
+                DrawPattern(target, StringTable.GetString(53736), ToRunLengths(0 + rowPatterns(encoded(codewordIndex))), yPos, rowHeightPx)
                 codewordIndex = codewordIndex + 1
             Next column
             If cluster = 0 Then
-                DrawPattern(target, HB.P(53736), ToRunLengths(0 + rowPatterns(30 * rowGroup + lastColumn)), yPos, rowHeightPx)
+                DrawPattern(target, StringTable.GetString(53736), ToRunLengths(0 + rowPatterns(30 * rowGroup + lastColumn)), yPos, rowHeightPx)
             End If
             If cluster = 1 Then
-                DrawPattern(target, HB.P(53736), ToRunLengths(0 + rowPatterns(30 * rowGroup + rowIndicator)), yPos, rowHeightPx)
+                DrawPattern(target, StringTable.GetString(53736), ToRunLengths(0 + rowPatterns(30 * rowGroup + rowIndicator)), yPos, rowHeightPx)
             End If
             If cluster = 2 Then
-                DrawPattern(target, HB.P(53736), ToRunLengths(0 + rowPatterns(30 * rowGroup + levelIndicator)), yPos, rowHeightPx)
+                DrawPattern(target, StringTable.GetString(53736), ToRunLengths(0 + rowPatterns(30 * rowGroup + levelIndicator)), yPos, rowHeightPx)
             End If
 
-            DrawPattern(target, HB.P(53753), HB.P(53772), yPos, rowHeightPx)
+            DrawPattern(target, StringTable.GetString(53753), StringTable.GetString(53772), yPos, rowHeightPx)
 
             ' Rows stack without gaps, so afterwards yPos is the bottom edge of the symbol.
             yPos = yPos + rowHeightPx
@@ -885,7 +885,7 @@ Public Class Pdf417Barcode
     ''' StartPattern &amp;H1FEA8 gives runs 8, 1, 1, 1, 1, 1, 1, 3.
     ''' </summary>
     Private Function ToRunLengths(pattern As Long) As String
-        Dim mask As Long = 1, previous As Long = -1, result As String = HB.P(53745), current As Long, _
+        Dim mask As Long = 1, previous As Long = -1, result As String = StringTable.GetString(53745), current As Long, _
         run As Integer
         Dim bitIndex As Integer = 0
 
@@ -980,7 +980,7 @@ Public Class Pdf417Barcode
 
             While position < length
 
-                Dim digits As String = HB.P(53718)
+                Dim digits As String = StringTable.GetString(53718)
                 groupStart = position
 
                 ' Takes a maximum of 44 digits from the input array
@@ -1266,9 +1266,9 @@ Public Class Pdf417Barcode
 
         Dim eccCount As Integer = Pow(2, errorLevel + 1)
         Dim total As Integer = 0, rows As Integer
-        Dim subset As String = HB.P(53721), entry As String = HB.P(53721)
+        Dim subset As String = StringTable.GetString(53721), entry As String = StringTable.GetString(53721)
         Dim entryIndex As Integer = 0, value As Integer = 0
-        Dim lastLatch As String = HB.P(53721)
+        Dim lastLatch As String = StringTable.GetString(53721)
 
         ' Transcoder inputs must have valid number of rows and columns.
         If columnsPerRow < 1 Or columnsPerRow > 30 Then columnsPerRow = 1
@@ -1292,7 +1292,7 @@ Public Class Pdf417Barcode
 
         If dataCapacity < 0 Then
             ' Message is too long for length max
-            Console.WriteLine(HB.P(53791))
+            Console.WriteLine(StringTable.GetString(53791))
 
         Else
 
@@ -1313,9 +1313,9 @@ Public Class Pdf417Barcode
 
                 If entryIndex >= 0 Then
                     ' Check if character pattern has started
-                    If lastLatch = HB.P(53724) And subset = HB.P(53721) Then
+                    If lastLatch = StringTable.GetString(53724) And subset = StringTable.GetString(53721) Then
                         ' Assume alpha pattern for 1st char
-                        subset = HB.P(53724)
+                        subset = StringTable.GetString(53724)
                     End If
 
                     ' Get pattern
@@ -1335,7 +1335,7 @@ Public Class Pdf417Barcode
                         handled = True
                     End If
 
-                    If entry = HB.P(53727) And (handled = False) Then
+                    If entry = StringTable.GetString(53727) And (handled = False) Then
                         values(count) = 29
                         count = count + 1
 
@@ -1345,7 +1345,7 @@ Public Class Pdf417Barcode
                         handled = True
                     End If
 
-                    If entry = HB.P(53730) And subset <> HB.P(53730) And (handled = False) Then
+                    If entry = StringTable.GetString(53730) And subset <> StringTable.GetString(53730) And (handled = False) Then
                         values(count) = 28
                         count = count + 1
 
@@ -1353,10 +1353,10 @@ Public Class Pdf417Barcode
                         count = count + 1
 
                         handled = True
-                        subset = HB.P(53730)
+                        subset = StringTable.GetString(53730)
                     End If
 
-                    If entry = HB.P(53724) And subset <> HB.P(53724) And (handled = False) Then
+                    If entry = StringTable.GetString(53724) And subset <> StringTable.GetString(53724) And (handled = False) Then
                         values(count) = 27
                         count = count + 1
 
@@ -1364,28 +1364,28 @@ Public Class Pdf417Barcode
                         count = count + 1
 
                         handled = True
-                        subset = HB.P(53724)
-                        lastLatch = HB.P(53724)
+                        subset = StringTable.GetString(53724)
+                        lastLatch = StringTable.GetString(53724)
                     End If
 
-                    If entry = HB.P(53721) And subset <> HB.P(53721) And (handled = False) Then
+                    If entry = StringTable.GetString(53721) And subset <> StringTable.GetString(53721) And (handled = False) Then
 
-                        If subset = HB.P(53724) Then
+                        If subset = StringTable.GetString(53724) Then
                             values(count) = 27
                             count = count + 1
                         End If
 
-                        If subset = HB.P(53730) Then
+                        If subset = StringTable.GetString(53730) Then
                             values(count) = 28
                             count = count + 1
-                            lastLatch = HB.P(53721)
+                            lastLatch = StringTable.GetString(53721)
                         End If
 
                         values(count) = value
                         count = count + 1
 
                         handled = True
-                        subset = HB.P(53721)
+                        subset = StringTable.GetString(53721)
                     End If
                 End If
 
@@ -1422,7 +1422,7 @@ Public Class Pdf417Barcode
 
             If rows > 90 Then
                 ' Application row exceeded
-                Console.WriteLine(HB.P(53854) & rows)
+                Console.WriteLine(StringTable.GetString(53854) & rows)
             Else
 
                 If rows > MinimumRows Then
@@ -1471,7 +1471,7 @@ Public Class Pdf417Barcode
                     TextCompactSegment = result
                 Else
                     ' Application row exceeded
-                    Console.WriteLine(HB.P(53883) & total & HB.P(53958))
+                    Console.WriteLine(StringTable.GetString(53883) & total & StringTable.GetString(53958))
                 End If
             End If
 
@@ -1482,47 +1482,47 @@ Public Class Pdf417Barcode
 
 #Region "Renderer"
     ''' <summary>
-    ''' Draws one element per character of bars: dark when it equals HB.P(54010), with the width
+    ''' Draws one element per character of bars: dark when it equals StringTable.GetString(54010), with the width
     ''' character giving 1 to 8 modules. A width character that matches no branch draws nothing and
     ''' leaves xPos unchanged.
     ''' </summary>
-    Private Sub DrawPattern(target As MP, bars As String, widths As String, top As Integer, height As Integer)
+    Private Sub DrawPattern(target As GraphicsWrapper, bars As String, widths As String, top As Integer, height As Integer)
         Dim index As Integer
         Dim bar As String, width As String
         For index = 0 To Len(bars) - 1
             bar = Mid(bars, index + 1, 1)
             width = Mid(widths, index + 1, 1)
 
-            If (width = HB.P(54007)) Then
-                DrawModule(target, moduleWidthPx, bar = HB.P(54010), top, height)
+            If (width = StringTable.GetString(54007)) Then
+                DrawModule(target, moduleWidthPx, bar = StringTable.GetString(54010), top, height)
 
-            ElseIf width = HB.P(54013) Then
-                DrawModule(target, moduleWidthPx, bar = HB.P(54010), top, height)
+            ElseIf width = StringTable.GetString(54013) Then
+                DrawModule(target, moduleWidthPx, bar = StringTable.GetString(54010), top, height)
 
-            ElseIf width = HB.P(53718) Then
-                DrawModule(target, moduleWidthPx, bar = HB.P(54010), top, height)
+            ElseIf width = StringTable.GetString(53718) Then
+                DrawModule(target, moduleWidthPx, bar = StringTable.GetString(54010), top, height)
                 'If double width
-            ElseIf width = HB.P(54016) Then
-                DrawModule(target, moduleWidthPx * 2, bar = HB.P(54010), top, height)
+            ElseIf width = StringTable.GetString(54016) Then
+                DrawModule(target, moduleWidthPx * 2, bar = StringTable.GetString(54010), top, height)
                 ' If triple width
-            ElseIf width = HB.P(54019) Then
-                DrawModule(target, moduleWidthPx * 3, bar = HB.P(54010), top, height)
+            ElseIf width = StringTable.GetString(54019) Then
+                DrawModule(target, moduleWidthPx * 3, bar = StringTable.GetString(54010), top, height)
                 ' If fourfold width
-            ElseIf width = HB.P(54022) Then
-                DrawModule(target, moduleWidthPx * 4, bar = HB.P(54010), top, height)
+            ElseIf width = StringTable.GetString(54022) Then
+                DrawModule(target, moduleWidthPx * 4, bar = StringTable.GetString(54010), top, height)
                 ' If fivefold width
-            ElseIf width = HB.P(54025) Then
-                DrawModule(target, moduleWidthPx * 5, bar = HB.P(54010), top, height)
+            ElseIf width = StringTable.GetString(54025) Then
+                DrawModule(target, moduleWidthPx * 5, bar = StringTable.GetString(54010), top, height)
                 ' If sixfold width
-            ElseIf width = HB.P(54028) Then
-                DrawModule(target, moduleWidthPx * 6, bar = HB.P(54010), top, height)
+            ElseIf width = StringTable.GetString(54028) Then
+                DrawModule(target, moduleWidthPx * 6, bar = StringTable.GetString(54010), top, height)
                 ' If sevenfold width
-            ElseIf width = HB.P(54031) Then
-                DrawModule(target, moduleWidthPx * 7, bar = HB.P(54010), top, height)
+            ElseIf width = StringTable.GetString(54031) Then
+                DrawModule(target, moduleWidthPx * 7, bar = StringTable.GetString(54010), top, height)
 
                 ' If eightfold width
-            ElseIf width = HB.P(54034) Then
-                DrawModule(target, moduleWidthPx * 8, bar = HB.P(54010), top, height)
+            ElseIf width = StringTable.GetString(54034) Then
+                DrawModule(target, moduleWidthPx * 8, bar = StringTable.GetString(54010), top, height)
             End If
         Next index
     End Sub
@@ -1532,7 +1532,7 @@ Public Class Pdf417Barcode
     ''' width, so the row gets narrower. Example: module 2 at double width with reduction 1 draws 3
     ''' lines and moves xPos by 3.
     ''' </summary>
-    Private Sub DrawModule(target As MP, width As Integer, dark As Boolean, top As Integer, height As Integer)
+    Private Sub DrawModule(target As GraphicsWrapper, width As Integer, dark As Boolean, top As Integer, height As Integer)
 
         Dim offset As Integer
         ' Dark bars may be reduced in width and height
@@ -1559,7 +1559,7 @@ Public Class Pdf417Barcode
                 Dim startPoint As New PointF(xPos + offset, top)
                 Dim endPoint As PointF = New PointF(xPos + offset, top + barHeight)
 
-                If target Is Nothing = False Then target.B(linePen, startPoint, endPoint)
+                If target Is Nothing = False Then target.DrawLine(linePen, startPoint, endPoint)
             Next offset
         End If
 
