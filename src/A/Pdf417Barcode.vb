@@ -156,7 +156,7 @@ Public Class Pdf417Barcode
             Return maxRows
         End Get
         Set(value As Integer)
-            ' Encoders cap this field at 90, and 0 means only the 928-codeword limit applies.
+            ' Encoders cap this field at 90, and 0 means as many rows as fit in 90 and 928 codewords.
             maxRows = value
         End Set
     End Property
@@ -178,7 +178,7 @@ Public Class Pdf417Barcode
         length = currentSegment
         length = 0
         If Len(inputText) = 0 Then
-            length = UBound(inputBytes) - LBound(inputBytes)
+            length = UBound(inputBytes) - LBound(inputBytes) + 1
         Else
             length = Len(inputText)
         End If
@@ -581,8 +581,8 @@ Public Class Pdf417Barcode
             addresseeCodewords() As Integer, segmentCountCodewords() As Integer, fileSizeCodewords() As Integer, _
             timeStampCodewords() As Integer
         Dim controlBlock(0) As Integer
-        ' Errors below do not reach the caller; a failing statement is skipped and execution
-        ' continues with the next.
+        ' Errors below do not reach the caller, except a failed encoding; a failing statement is
+        ' skipped and execution continues with the next.
         On Error Resume Next
         If reset And Not target Is Nothing Then target.Clear()
 
@@ -731,7 +731,8 @@ Public Class Pdf417Barcode
 
         If Len(inputText) > 0 Then
             ' ReDim bytes(n) allocates n + 1 elements, so the UBound - LBound passed below equals
-            ' the text length. A non-empty Text takes precedence over Data.
+            ' the text length, and the Data copy below gets one more element too. A non-empty Text
+            ' takes precedence over Data.
             ReDim bytes(Len(inputText))
             Dim byteIndex As Integer
             For byteIndex = 0 To Len(inputText) - 1
@@ -739,6 +740,7 @@ Public Class Pdf417Barcode
             Next
         Else
             bytes = inputBytes
+            ReDim Preserve bytes(UBound(bytes) + 1)
         End If
         If currentMode = CompactionType.ByteCompaction Then
             encoded = ByteCompact(bytes, controlBlock, UBound(bytes) - LBound(bytes), columnCount)
@@ -750,6 +752,11 @@ Public Class Pdf417Barcode
 
         If currentMode = CompactionType.TextCompaction Then
             encoded = TextCompactSegment(bytes, controlBlock, UBound(bytes) - LBound(bytes), Columns)
+        End If
+        ' Nothing means the data does not fit the symbol or cannot be encoded in this mode.
+        If encoded Is Nothing Then
+            On Error GoTo 0
+            Throw New InvalidOperationException("The data could not be encoded.")
         End If
 
         codewordIndex = 0
@@ -962,9 +969,10 @@ Public Class Pdf417Barcode
         If maxRows > 90 Then maxRows = 90
         ' Rows to be used
         If maxRows > 0 Then
-            ' maxRows 0 means no row limit, so the 928-codeword maximum applies.
+            ' maxRows 0 means as many whole rows as fit in 90 rows and 928 codewords.
             capacity = columnsPerRow * maxRows
         End If
+        capacity = Min(capacity, Min(90, 928 \ columnsPerRow) * columnsPerRow)
 
         ' This is the maximum value possible.
         dataCapacity = capacity - eccCount - controlCount
@@ -1055,8 +1063,8 @@ Public Class Pdf417Barcode
                 Next index
             End While
 
-            ' With currentSegment -1 this writes entry 0.
-            segmentStarts(currentSegment + 1) = position
+            ' A plain render (currentSegment -1) leaves entry 0, the start of segment 0, at 0.
+            If currentSegment > -1 Then segmentStarts(currentSegment + 1) = position
             usedCount = usedCount + 2 + eccCount + controlCount
 
             ' Example: 20 data codewords at level 2 (8 check codewords) with no control block and
@@ -1148,6 +1156,8 @@ Public Class Pdf417Barcode
         If maxRows > 0 Then
             capacity = columnsPerRow * maxRows
         End If
+        ' Whole rows only, at most 90 of them and 928 codewords.
+        capacity = Min(capacity, Min(90, 928 \ columnsPerRow) * columnsPerRow)
 
         estimate = Int((length - start) / 6) * 5 + (length - start) Mod 6
 
@@ -1228,7 +1238,7 @@ Public Class Pdf417Barcode
                         count = count + 1
                     End While
                     ' The next segment starts at the first byte not written.
-                    segmentStarts(currentSegment + 1) = position
+                    If currentSegment > -1 Then segmentStarts(currentSegment + 1) = position
 
                     ' Fill remaining
                     While count < total - eccCount - controlCount
@@ -1286,6 +1296,7 @@ Public Class Pdf417Barcode
 
         ' Rows to be used
         If MaximumRows > 0 Then capacity = columnsPerRow * MaximumRows
+        capacity = Min(capacity, Min(90, 928 \ columnsPerRow) * columnsPerRow)
 
         ' This is the maximum value possible.
         dataCapacity = capacity - eccCount - controlCount
@@ -1406,7 +1417,7 @@ Public Class Pdf417Barcode
                 count = count + 1
             End If
 
-            segmentStarts(currentSegment + 1) = position
+            If currentSegment > -1 Then segmentStarts(currentSegment + 1) = position
 
             ' Pairs plus one length descriptor; the padding 29 above makes count even.
             total = (count \ 2 + 1) + (eccCount + controlCount)
