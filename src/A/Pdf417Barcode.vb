@@ -174,9 +174,7 @@ Public Class Pdf417Barcode
     ''' SegmentCount. Text is used when non-empty, otherwise Data.
     ''' </summary>
     Public Sub CountSegments()
-        Dim index As Integer, length As Integer = 0, target As GraphicsWrapper
-        length = currentSegment
-        length = 0
+        Dim index As Integer, length As Integer = 0
         If Len(inputText) = 0 Then
             length = UBound(inputBytes) - LBound(inputBytes) + 1
         Else
@@ -187,7 +185,7 @@ Public Class Pdf417Barcode
             ' IsLastSegment is set.
             segmentTotal = 0
             currentSegment = index
-            Render(target, True)
+            Render(Nothing, True)
             index = index + 1
         End While
         segmentTotal = index
@@ -1132,7 +1130,7 @@ Public Class Pdf417Barcode
         Dim controlCount As Integer = 0
         If UBound(controlBlock) > 1 Then controlCount = UBound(controlBlock) + 1
 
-        Dim capacity As Integer, dataCapacity As Integer, fillIndex As Integer, estimate As Integer
+        Dim capacity As Integer, dataCapacity As Integer, fillIndex As Integer
         Dim start As Long
         Dim eccCount As Integer = Pow(2, errorLevel + 1)
         Dim total As Integer = 0
@@ -1158,8 +1156,6 @@ Public Class Pdf417Barcode
         End If
         ' Whole rows only, at most 90 of them and 928 codewords.
         capacity = Min(capacity, Min(90, 928 \ columnsPerRow) * columnsPerRow)
-
-        estimate = Int((length - start) / 6) * 5 + (length - start) Mod 6
 
         ' Estimates 5 codewords per six bytes and 1 per leftover byte, plus length, latch, check
         ' and control codewords. Example: 12 bytes at level 1 with no control block give 2 + 10 +

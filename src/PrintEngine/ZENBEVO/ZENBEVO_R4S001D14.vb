@@ -36,7 +36,7 @@ Public Class ZENBEVO_R4S001D14
         ' must finish before ReleaseHdc.
         Dim hdc As IntPtr = g.GetHdc
         Dim iRes As Integer = ImprimerTPF1U(iNoPage, hdc, hHandle, iDPIX, iDPIY)
-        Dim iSP As Integer = StartPage(hdc)
+        StartPage(hdc)
         g.ReleaseHdc(hdc)
 
         Return iRes
