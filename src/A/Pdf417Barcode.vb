@@ -787,28 +787,27 @@ Public Class Pdf417Barcode
             ' the pattern's run lengths.
             DrawPattern(target, StringTable.GetString(53736), ToRunLengths(StartPattern), yPos, rowHeightPx)
             If cluster = 0 Then
-                ' Adding 0 turns the table's string element into a number for ToRunLengths.
-                DrawPattern(target, StringTable.GetString(53736), ToRunLengths(0 + rowPatterns(30 * rowGroup + rowIndicator)), yPos, rowHeightPx)
+                DrawPattern(target, StringTable.GetString(53736), ToRunLengths(rowPatterns(30 * rowGroup + rowIndicator)), yPos, rowHeightPx)
             End If
             If cluster = 1 Then
-                DrawPattern(target, StringTable.GetString(53736), ToRunLengths(0 + rowPatterns(30 * rowGroup + levelIndicator)), yPos, rowHeightPx)
+                DrawPattern(target, StringTable.GetString(53736), ToRunLengths(rowPatterns(30 * rowGroup + levelIndicator)), yPos, rowHeightPx)
             End If
             If cluster = 2 Then
-                DrawPattern(target, StringTable.GetString(53736), ToRunLengths(0 + rowPatterns(30 * rowGroup + lastColumn)), yPos, rowHeightPx)
+                DrawPattern(target, StringTable.GetString(53736), ToRunLengths(rowPatterns(30 * rowGroup + lastColumn)), yPos, rowHeightPx)
             End If
             Dim column As Integer
             For column = 0 To Columns - 1
-                DrawPattern(target, StringTable.GetString(53736), ToRunLengths(0 + rowPatterns(encoded(codewordIndex))), yPos, rowHeightPx)
+                DrawPattern(target, StringTable.GetString(53736), ToRunLengths(rowPatterns(encoded(codewordIndex))), yPos, rowHeightPx)
                 codewordIndex = codewordIndex + 1
             Next column
             If cluster = 0 Then
-                DrawPattern(target, StringTable.GetString(53736), ToRunLengths(0 + rowPatterns(30 * rowGroup + lastColumn)), yPos, rowHeightPx)
+                DrawPattern(target, StringTable.GetString(53736), ToRunLengths(rowPatterns(30 * rowGroup + lastColumn)), yPos, rowHeightPx)
             End If
             If cluster = 1 Then
-                DrawPattern(target, StringTable.GetString(53736), ToRunLengths(0 + rowPatterns(30 * rowGroup + rowIndicator)), yPos, rowHeightPx)
+                DrawPattern(target, StringTable.GetString(53736), ToRunLengths(rowPatterns(30 * rowGroup + rowIndicator)), yPos, rowHeightPx)
             End If
             If cluster = 2 Then
-                DrawPattern(target, StringTable.GetString(53736), ToRunLengths(0 + rowPatterns(30 * rowGroup + levelIndicator)), yPos, rowHeightPx)
+                DrawPattern(target, StringTable.GetString(53736), ToRunLengths(rowPatterns(30 * rowGroup + levelIndicator)), yPos, rowHeightPx)
             End If
 
             DrawPattern(target, StringTable.GetString(53753), StringTable.GetString(53772), yPos, rowHeightPx)
@@ -1566,7 +1565,7 @@ Public Class Pdf417Barcode
                 Dim startPoint As New PointF(xPos + offset, top)
                 Dim endPoint As PointF = New PointF(xPos + offset, top + barHeight)
 
-                If target Is Nothing = False Then target.DrawLine(linePen, startPoint, endPoint)
+                If target IsNot Nothing Then target.DrawLine(linePen, startPoint, endPoint)
             Next offset
         End If
 
