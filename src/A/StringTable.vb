@@ -14,7 +14,7 @@ Friend Class StringTable
             Dim nameBytes = System.Convert.FromBase64String(resourceName)
             resourceName = Encoding.UTF8.GetString(nameBytes, 0, nameBytes.Length)
             Dim resourceStream As Stream = Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream(resourceName)
-            Data = KB.V(&H61L, resourceStream)
+            Data = StringTableDecoder.Decode(&H61L, resourceStream)
         End If
     End Sub
 

@@ -4,8 +4,8 @@
 Imports System.IO
 
 Namespace A
-Friend Class KB
-    Friend Shared Function V(key As Long, stream As Stream) As Byte()
+Friend Class StringTableDecoder
+    Friend Shared Function Decode(key As Long, stream As Stream) As Byte()
         Return New Byte() {}
     End Function
 End Class
